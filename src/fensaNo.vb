@@ -16,6 +16,9 @@ Module fensaNo
 
     Sub Main()
 
+        'Shift-JIS を使えるようにする
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+
         'コマンドライン
         'arg(0) ・・・ 実行する上での引数
         Dim arg() As String = Nothing
@@ -25,7 +28,7 @@ Module fensaNo
         Dim pCnt As Integer = 0                 '引数の数
         Dim pAppName As String = IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Dim pExeKind As String = pAppName & _
-                                 "<半角スペース>/F:Folder + FileName /D:DayNum OR /SEACH:FolderName  OR /SAMPLE:FolderName"
+                                 "<半角スペース>/F:Folder + FileName /D:DayNum OR /SEARCH:FolderName  OR /SAMPLE:FolderName"
 
         'メッセージ
         Dim pMsg As String = ""                 'ロール別の処理状況
@@ -57,6 +60,7 @@ Module fensaNo
         Dim pCntRemove As Integer = 0
         Dim pCntCheck As Integer = 0
         Dim pFlgSample As Boolean = False
+        Dim pRetVal As basComm.eRetCode
 
         '作業folderlist.txt
         Dim FilePutDirectories As String = _
