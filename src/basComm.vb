@@ -1,7 +1,4 @@
 Option Explicit On
-Imports System.IO
-Imports System.Reflection
-Imports System.Threading
 
 ' Common helpers that Main calls: paths, file info, deletion and the program's own name and version.
 Module basComm

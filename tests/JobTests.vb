@@ -1,7 +1,3 @@
-Imports System.Diagnostics
-Imports System.IO
-Imports System.Text
-
 ' Runs the built program as its users do, on folders that each test makes. The tests of one class
 ' run one after another, so the runs that write folderlist.txt beside the program never overlap.
 Public Class JobTests
