@@ -135,6 +135,9 @@ Module fensaNo
             Next
             If pFlgError Then
                 Exit Try
+            ElseIf pMsgError <> mMSG_ERROR & "The arguments are invalid" Then
+                ' One or more unknown arguments were collected above.
+                Console.WriteLine(pMsgError)
             ElseIf pFolerName.Length = 0 And pSubFolderName.Length = 0 Then
                 pMsgError = mMSG_ERROR & "The arguments are invalid. The input folder is not specified."
                 pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " parameter : " & pParameter
@@ -153,9 +156,9 @@ Module fensaNo
                 ' given root.
                 aryFolder = Directory.GetDirectories(pSubFolderName, "Log*.*", SearchOption.AllDirectories)
 
-                If pWork.Length = 0 Then
+                If aryFolder.Count = 0 Then
                     pMsgError = mMSG_ERROR & "Log folder does not exist."
-                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " Folder : " & pWork
+                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " Folder : " & pSubFolderName
                     Console.WriteLine(pMsgError)
                 Else
                     pCntCheck = aryFolder.Count
@@ -204,7 +207,7 @@ Module fensaNo
                             swFile.WriteLine("")
                             If aryFile.Count = 0 Then
                                 ' An empty log folder gets a default *.txt pattern.
-                                swFile.WriteLine("%APP% /F:" & aryFolder(pCnt).ToLower & "\*.txt /D:%DAYNUM%")
+                                swFile.WriteLine("%APP% ""/F:" & aryFolder(pCnt).ToLower & "\*.txt"" /D:%DAYNUM%")
                             Else
                                 pExtendname = pGetFileName2ExtendNameNet(aryFile(0)).Trim.ToLower
                                 pFileName = pGetFilePathName2FileNameNet(aryFile(0))
@@ -218,7 +221,7 @@ Module fensaNo
                                     pFilePrefix = pFileName.Substring(0, Index) & "*"
                                 End If
                                 pFilePath = pAdd_PathFileNet(aryFolder(pCnt), pFilePrefix & "." & pExtendname)
-                                swFile.WriteLine("%APP% /F:" & pFilePath & " /D:%DAYNUM%")
+                                swFile.WriteLine("%APP% ""/F:" & pFilePath & """ /D:%DAYNUM%")
                                 swFile.WriteLine("REM File Sample = " & pFileName)
                             End If
                         Next

@@ -71,8 +71,8 @@ Public Class JobTests
 
         Dim pLines = File.ReadAllLines(mListFile)
         Assert.Contains("SET APP=""" & Path.Combine(AppContext.BaseDirectory, "fensaNo.dll") & """", pLines)
-        Assert.Contains("%APP% /F:" & Path.Combine(pRoot, "LogApp", "name_*.log") & " /D:%DAYNUM%", pLines)
-        Assert.Contains("%APP% /F:" & Path.Combine(pRoot, "logempty") & "\*.txt /D:%DAYNUM%", pLines)
+        Assert.Contains("%APP% ""/F:" & Path.Combine(pRoot, "LogApp", "name_*.log") & """ /D:%DAYNUM%", pLines)
+        Assert.Contains("%APP% ""/F:" & Path.Combine(pRoot, "logempty") & "\*.txt"" /D:%DAYNUM%", pLines)
     End Sub
 
     <Fact> Public Sub UsageIsPrintedWithoutArgumentsOrWithAQuestionMark()
