@@ -82,7 +82,7 @@ Module fensaNo
             ' gave no arguments.
             If arg.Length = 1 Then
                 pMsgError = mSP1 & "Arguments are required."
-                pMsgError += Chr(13) & Chr(10) & mSP_ERROR & pExeKind
+                pMsgError += vbCrLf & mSP_ERROR & pExeKind
                 Console.WriteLine(pMsgError)
                 pFlgError = True
                 Exit Try
@@ -110,7 +110,7 @@ Module fensaNo
                 ' A "?" anywhere in a value prints the usage text and stops parsing.
                 If pArg.IndexOf("?") > -1 Then
                     pMsgError = mMSG_ERROR & "The arguments are as follows."
-                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & pExeKind
+                    pMsgError += vbCrLf & mSP_ERROR & pExeKind
                     Console.WriteLine(pMsgError)
                     pFlgError = True
                     Exit For
@@ -130,7 +130,7 @@ Module fensaNo
                         pSubFolderName = pArg
                     Case Else
                         ' Unknown arguments are added to the prepared error text line by line.
-                        pMsgError = pMsgError & Chr(13) & Chr(10) & arg(pCnt)
+                        pMsgError = pMsgError & vbCrLf & arg(pCnt)
                 End Select
             Next
             If pFlgError Then
@@ -140,14 +140,14 @@ Module fensaNo
                 Console.WriteLine(pMsgError)
             ElseIf pFolerName.Length = 0 And pSubFolderName.Length = 0 Then
                 pMsgError = mMSG_ERROR & "The arguments are invalid. The input folder is not specified."
-                pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " parameter : " & pParameter
-                pMsgError += Chr(13) & Chr(10) & mSP_ERROR & pExeKind
+                pMsgError += vbCrLf & mSP_ERROR & " parameter : " & pParameter
+                pMsgError += vbCrLf & mSP_ERROR & pExeKind
                 Console.WriteLine(pMsgError)
             ElseIf pSubFolderName.Length > 0 Then
                 pWork = pGetFilePathName2PathNameNet(pSubFolderName)
                 If IsNothing(pWork) Then
                     pMsgError = mMSG_ERROR & "The search folder is not set."
-                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " Folder : " & pWork
+                    pMsgError += vbCrLf & mSP_ERROR & " Folder : " & pWork
                     Console.WriteLine(pMsgError)
                     Exit Try
                 End If
@@ -158,7 +158,7 @@ Module fensaNo
 
                 If aryFolder.Count = 0 Then
                     pMsgError = mMSG_ERROR & "Log folder does not exist."
-                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " Folder : " & pSubFolderName
+                    pMsgError += vbCrLf & mSP_ERROR & " Folder : " & pSubFolderName
                     Console.WriteLine(pMsgError)
                 Else
                     pCntCheck = aryFolder.Count
@@ -238,7 +238,7 @@ Module fensaNo
                 pRetVal = pChk_Folder(pWork)
                 If pRetVal = basComm.eRetCode.failed Then
                     pMsgError = mMSG_ERROR & "The folder does not exist."
-                    pMsgError += Chr(13) & Chr(10) & mSP_ERROR & " Foder : " & pWork
+                    pMsgError += vbCrLf & mSP_ERROR & " Foder : " & pWork
                     Console.WriteLine(pMsgError)
                 Else
                     ' The extension is read from the /F: value itself. Only txt and log allow
@@ -250,7 +250,7 @@ Module fensaNo
                         pFlgFile = True
                     Else
                         pMsgError = mMSG_ERROR & "The file extension is not allowed."
-                        pMsgError &= Chr(13) & Chr(10) & mSP_ERROR & "Only .txt and .log are permitted."
+                        pMsgError &= vbCrLf & mSP_ERROR & "Only .txt and .log are permitted."
                         Console.WriteLine(pMsgError)
                     End If
                 End If
