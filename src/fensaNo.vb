@@ -49,7 +49,7 @@ Module fensaNo
         Dim pFilePath As String = ""
         Dim pExtendname As String = ""
         Dim pDayNum As Integer = 31
-        Dim nowTime As Date = Now()
+        Dim pTimeLimit As Date = Now()
         Dim pFlgFile As Boolean = False
 
         Dim aryFile() As String = Nothing
@@ -276,11 +276,11 @@ Module fensaNo
                 Console.WriteLine(mSP1 & " File Name : " & pFileName & "." & pExtendname)
                 ' Files written at or after this cutoff are kept. With 31 days, a file last
                 ' written 40 days ago is deleted and one written 20 days ago is kept.
-                nowTime = DateAdd(DateInterval.Day, pDayNum * -1, Now())
+                pTimeLimit = DateAdd(DateInterval.Day, pDayNum * -1, Now())
                 For pCnt = 0 To aryFile.Count - 1
                     '読み込み日付
                     paramFile = pGetFileInfo(aryFile(pCnt), False, True)
-                    If paramFile.DateWrite >= nowTime Then
+                    If paramFile.DateWrite >= pTimeLimit Then
                         Continue For
                     End If
                     'File削除
